@@ -15,7 +15,7 @@ Public Class Updater_COM
 
     Private aktuellerStatusText As String = "Bitte einen COM-Port auswählen." & vbCrLf & vbCrLf & "Please select a COM port."
     Private letzterAngezeigterText As String = Nothing
-    Private ReadOnly hervorhebungen() As String = {"V_X_XX_4k.bin", "V_X_XX_1k.bin", "COM-Port", "COM port", "4-channel", "1-channel", "4 Kanal Gerät", "1 Kanal Gerät"}
+    Private ReadOnly hervorhebungen() As String = {"V_X_XX_4k.bin", "V_X_XX_1k.bin", "COM-Port", "COM port", "4-channel", "1-channel", "4 Kanal Gerät", "1-Kanal Gerät"}
 
     ''' <summary>
     ''' Redraws the status text once a second while a transfer runs, because the worker thread only
