@@ -198,6 +198,9 @@ Public Class Updater_COM
                 Case 768 To 1023
                     hex_adresse = i - 768
 
+                Case Else
+                    hex_adresse = i Mod 256
+
             End Select
 
 
@@ -472,9 +475,10 @@ Public Class Updater_COM
         Dim anzahlPakete = fileLength \ 128
         Dim restbytes = fileLength Mod 128
 
-        ' The previous open state and baud rate are saved so they can be restored after the
-        ' transfer.
+        ' The previous open state, port name and baud rate are saved so they can be restored after
+        ' the transfer.
         Dim vorherGeoeffnet = appliedSerialPort.IsOpen
+        Dim vorherigerPort = appliedSerialPort.PortName
         Dim aktuelleBaudrate = appliedSerialPort.BaudRate
 
         Try
@@ -521,6 +525,7 @@ Public Class Updater_COM
 
         Try
             appliedSerialPort.Close()
+            appliedSerialPort.PortName = vorherigerPort
             appliedSerialPort.BaudRate = aktuelleBaudrate
             appliedSerialPort.DataBits = 8
             appliedSerialPort.Parity = Parity.None

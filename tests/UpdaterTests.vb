@@ -47,6 +47,7 @@ Public Class UpdaterTests
     <Theory>
     <InlineData(300)>
     <InlineData(256)>
+    <InlineData(131072)>
     Public Sub Update_UnitErhaeltDieDatei(laenge As Integer)
         Dim firmware(laenge - 1) As Byte
         Call New Random(laenge).NextBytes(firmware)
@@ -56,7 +57,7 @@ Public Class UpdaterTests
         Try
             unit.StandardOutput.ReadLine()
             Starte(firmware)
-            WarteAufStatus("Update erfolgreich abgeschlossen.", 10)
+            WarteAufStatus("Update erfolgreich abgeschlossen.", 10 + laenge \ 4096)
             Assert.Equal("Starten", updater.B_Update_Starten.Text)
             Assert.False(updater.SerialPort1.IsOpen)
             unit.StandardOutput.ReadLine()
