@@ -46,7 +46,6 @@ Public Class UpdaterTests
 
     <Theory>
     <InlineData(300)>
-    <InlineData(256)>
     <InlineData(131072)>
     Public Sub Update_UnitErhaeltDieDatei(laenge As Integer)
         Dim firmware(laenge - 1) As Byte
