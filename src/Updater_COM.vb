@@ -440,12 +440,12 @@ Public Class Updater_COM
     Private Async Function StarteUpdate() As Task
 
         Dim selectedPort As String
-        Dim dialogResultData As String
+        Dim startOrdner As String
         Dim FileNameData As String
         Dim rohdaten() As Byte
         Dim fileLength As Integer
-        Dim erfolgreicherWert As Integer
-        Dim WertFuerFehler As String
+        Dim ergebnis As Integer
+        Dim meldung As String
 
         If CB_Com_Ports.SelectedItem Is Nothing Then
 
@@ -457,10 +457,10 @@ Public Class Updater_COM
         Dim appliedSerialPort = SerialPort1
         selectedPort = CB_Com_Ports.SelectedItem.ToString()
 
-        dialogResultData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Raltedor_Data"
+        startOrdner = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Raltedor_Data"
         OpenFileDialog1.Filter = "Firmware file |*.bin"
         OpenFileDialog1.Title = "Read Firmware file"
-        OpenFileDialog1.InitialDirectory = dialogResultData
+        OpenFileDialog1.InitialDirectory = startOrdner
 
         If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then
             Return
@@ -479,7 +479,7 @@ Public Class Updater_COM
         ' the transfer.
         Dim vorherGeoeffnet = appliedSerialPort.IsOpen
         Dim vorherigerPort = appliedSerialPort.PortName
-        Dim aktuelleBaudrate = appliedSerialPort.BaudRate
+        Dim vorherigeBaudrate = appliedSerialPort.BaudRate
 
         Try
             If appliedSerialPort.IsOpen Then
@@ -510,14 +510,14 @@ Public Class Updater_COM
 
         Try
             ' The transfer runs off the UI thread so the Cancel button stays responsive.
-            erfolgreicherWert = Await Task.Run(Function()
-                                                   Return FirmwareUebertragen(appliedSerialPort, rohdaten, anzahlPakete, restbytes)
+            ergebnis = Await Task.Run(Function()
+                                          Return FirmwareUebertragen(appliedSerialPort, rohdaten, anzahlPakete, restbytes)
 
-                                               End Function)
+                                      End Function)
         Catch ex As Exception
             MessageBox.Show(New System.Diagnostics.StackTrace(ex, True).ToString & vbCrLf & "-/-" & ex.Message)
             ' An exception is reported like a transmission failure.
-            erfolgreicherWert = 102 'Allgemeiner timeout Fehler
+            ergebnis = 102 'Allgemeiner timeout Fehler
 
         End Try
 
@@ -526,7 +526,7 @@ Public Class Updater_COM
         Try
             appliedSerialPort.Close()
             appliedSerialPort.PortName = vorherigerPort
-            appliedSerialPort.BaudRate = aktuelleBaudrate
+            appliedSerialPort.BaudRate = vorherigeBaudrate
             appliedSerialPort.DataBits = 8
             appliedSerialPort.Parity = Parity.None
             appliedSerialPort.StopBits = StopBits.One
@@ -542,23 +542,23 @@ Public Class Updater_COM
         B_Update_Starten.Text = "Starten"
         ProgressBar1.Visible = False
 
-        Select Case erfolgreicherWert
+        Select Case ergebnis
 
             Case 3
-                WertFuerFehler = "Update erfolgreich abgeschlossen." & vbCrLf & "Update completed successfully."
+                meldung = "Update erfolgreich abgeschlossen." & vbCrLf & "Update completed successfully."
             Case 99
-                WertFuerFehler = "Update durch Benutzer abgebrochen." & vbCrLf & "Update cancelled by user."
+                meldung = "Update durch Benutzer abgebrochen." & vbCrLf & "Update cancelled by user."
             Case 100
-                WertFuerFehler = "Update konnte nicht gestartet werden (keine Antwort vom Gerät)." & vbCrLf & "Update could not be started (no response from device)."
+                meldung = "Update konnte nicht gestartet werden (keine Antwort vom Gerät)." & vbCrLf & "Update could not be started (no response from device)."
             Case 101
-                WertFuerFehler = "Update beim Start abgebrochen (keine Bestätigung vom Gerät)." & vbCrLf & "Update aborted at start (no confirmation from device)."
+                meldung = "Update beim Start abgebrochen (keine Bestätigung vom Gerät)." & vbCrLf & "Update aborted at start (no confirmation from device)."
             Case 102
-                WertFuerFehler = "Update während der Übertragung abgebrochen (zu viele Fehler)." & vbCrLf & "Update aborted during transmission (too many errors)."
+                meldung = "Update während der Übertragung abgebrochen (zu viele Fehler)." & vbCrLf & "Update aborted during transmission (too many errors)."
             Case Else
-                WertFuerFehler = "Allgemeiner Updatefehler." & vbCrLf & "General update error."
+                meldung = "Allgemeiner Updatefehler." & vbCrLf & "General update error."
         End Select
 
-        aktuellerStatusText = WertFuerFehler
+        aktuellerStatusText = meldung
         RenderStatus()
 
 
