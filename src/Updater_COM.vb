@@ -454,7 +454,6 @@ Public Class Updater_COM
 
         End If
 
-        Dim appliedSerialPort = SerialPort1
         selectedPort = CB_Com_Ports.SelectedItem.ToString()
 
         startOrdner = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Raltedor_Data"
@@ -477,22 +476,22 @@ Public Class Updater_COM
 
         ' The previous open state, port name and baud rate are saved so they can be restored after
         ' the transfer.
-        Dim vorherGeoeffnet = appliedSerialPort.IsOpen
-        Dim vorherigerPort = appliedSerialPort.PortName
-        Dim vorherigeBaudrate = appliedSerialPort.BaudRate
+        Dim vorherGeoeffnet = SerialPort1.IsOpen
+        Dim vorherigerPort = SerialPort1.PortName
+        Dim vorherigeBaudrate = SerialPort1.BaudRate
 
         Try
-            If appliedSerialPort.IsOpen Then
-                appliedSerialPort.Close()
+            If SerialPort1.IsOpen Then
+                SerialPort1.Close()
             End If
 
-            appliedSerialPort.PortName = selectedPort
-            appliedSerialPort.BaudRate = 9600
-            appliedSerialPort.DataBits = 8
-            appliedSerialPort.Parity = Parity.None
-            appliedSerialPort.StopBits = StopBits.One
-            appliedSerialPort.Handshake = Handshake.None
-            appliedSerialPort.Open()
+            SerialPort1.PortName = selectedPort
+            SerialPort1.BaudRate = 9600
+            SerialPort1.DataBits = 8
+            SerialPort1.Parity = Parity.None
+            SerialPort1.StopBits = StopBits.One
+            SerialPort1.Handshake = Handshake.None
+            SerialPort1.Open()
         Catch ex As Exception
             MessageBox.Show(New System.Diagnostics.StackTrace(ex, True).ToString & vbCrLf & "-/-" & ex.Message)
             Return
@@ -511,7 +510,7 @@ Public Class Updater_COM
         Try
             ' The transfer runs off the UI thread so the Cancel button stays responsive.
             ergebnis = Await Task.Run(Function()
-                                          Return FirmwareUebertragen(appliedSerialPort, rohdaten, anzahlPakete, restbytes)
+                                          Return FirmwareUebertragen(SerialPort1, rohdaten, anzahlPakete, restbytes)
 
                                       End Function)
         Catch ex As Exception
@@ -524,16 +523,16 @@ Public Class Updater_COM
         StatusTimer.Stop()
 
         Try
-            appliedSerialPort.Close()
-            appliedSerialPort.PortName = vorherigerPort
-            appliedSerialPort.BaudRate = vorherigeBaudrate
-            appliedSerialPort.DataBits = 8
-            appliedSerialPort.Parity = Parity.None
-            appliedSerialPort.StopBits = StopBits.One
-            appliedSerialPort.Handshake = Handshake.None
+            SerialPort1.Close()
+            SerialPort1.PortName = vorherigerPort
+            SerialPort1.BaudRate = vorherigeBaudrate
+            SerialPort1.DataBits = 8
+            SerialPort1.Parity = Parity.None
+            SerialPort1.StopBits = StopBits.One
+            SerialPort1.Handshake = Handshake.None
 
             If vorherGeoeffnet Then
-                appliedSerialPort.Open()
+                SerialPort1.Open()
             End If
         Catch
         End Try
