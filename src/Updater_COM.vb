@@ -79,7 +79,7 @@ Public Class Updater_COM
         'Variablen für IF LOOP Differenz + Übertrag
         Dim differenz As Integer
         Dim Uebertrag As Integer
-        Dim Updn As Byte
+        Dim checksumme As Byte
 
         Dim timeout As Integer
         Dim warteZaehler As Byte
@@ -240,7 +240,7 @@ Public Class Updater_COM
             End If
 
             ' Checksumme berechnen
-            Updn = 0
+            checksumme = 0
 
             differenz = 0
             Uebertrag = 0
@@ -251,14 +251,14 @@ Public Class Updater_COM
                 differenz = differenz + sende_array(j)
                 If differenz > 255 Then
                     Uebertrag = differenz - &H100
-                    differenz = &H0 + Uebertrag
+                    differenz = Uebertrag
                 End If
 
-                Updn = differenz
+                checksumme = differenz
 
             Next
 
-            sende_array(131) = Updn
+            sende_array(131) = checksumme
 
             ' 132 bytes: 3 header bytes, 128 data bytes, 1 checksum.
             port.Write(sende_array, 0, 132)
